@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports System.Threading
+Imports Syncfusion.Windows.Forms.Grid.Grouping
 
 ''' <summary> Opens a dialog as the host does (Editar, modal) on an STA thread, runs the test's steps on it, and
 ''' answers message boxes and file dialogs from a queue of answers ("Yes", "No", "Cancel", "OK" or a file path).
@@ -15,14 +16,15 @@ Public Class UiHarness
         Dim oErro As Exception = Nothing
         Dim oThread As New Thread(
             Sub()
-                Dim bStarted As Boolean = False
+                ' A Tick handler does not tick again while it runs, so dialogs get a timer of their own.
+                Dim oRespostas As New Windows.Forms.Timer With {.Interval = 50}
+                AddHandler oRespostas.Tick, Sub() AnswerDialogs()
                 Dim oTimer As New Windows.Forms.Timer With {.Interval = 50}
                 AddHandler oTimer.Tick,
                     Sub()
-                        If AnswerDialogs() Then Return
                         Dim oForm As T = Application.OpenForms.OfType(Of T)().FirstOrDefault()
-                        If bStarted OrElse oForm Is Nothing OrElse Not oForm.Visible Then Return
-                        bStarted = True
+                        If oForm Is Nothing OrElse Not oForm.Visible Then Return
+                        oTimer.Stop()
                         Try
                             steps(oForm)
                         Catch ex As Exception
@@ -30,6 +32,7 @@ Public Class UiHarness
                         End Try
                         oForm.Close()
                     End Sub
+                oRespostas.Start()
                 oTimer.Start()
                 Try
                     Result = editar()
@@ -37,6 +40,7 @@ Public Class UiHarness
                     oErro = ex
                 End Try
                 oTimer.Stop()
+                oRespostas.Stop()
                 For Each oForm As Form In Application.OpenForms.Cast(Of Form)().ToList()
                     oForm.Close()
                 Next
@@ -47,32 +51,84 @@ Public Class UiHarness
         If oErro IsNot Nothing Then Throw New Exception(oErro.Message, oErro)
     End Sub
 
-    ''' <summary> Answers an open message box or file dialog; True when one was open.
+    Private Shared Function Todos(ByVal oPai As Control) As IEnumerable(Of Control)
+        Return oPai.Controls.Cast(Of Control)().SelectMany(Function(c) Todos(c).Concat({c}))
+    End Function
+
+    ''' <summary> Answers an open message box (recording its text) or file dialog.
     ''' </summary>
-    Private Function AnswerDialogs() As Boolean
+    Private Sub AnswerDialogs()
         For Each oForm As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If oForm.GetType().Name = "MessageBoxForm" AndAlso oForm.Visible Then
+            If Not oForm.Visible Then Continue For
+            Dim oBotoes = Todos(oForm).OfType(Of Button)().ToList()
+            Dim bPath As Boolean = Answers.Count > 0 AndAlso Answers.Peek().Contains(IO.Path.DirectorySeparatorChar)
+            If oForm.GetType().Name = "MessageBoxForm" Then
                 Messages.Add(CStr(oForm.GetType().GetProperty("UIAMessage", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(oForm)))
-                Dim sAnswer As String = If(Answers.Count > 0 AndAlso Not Answers.Peek().Contains(IO.Path.DirectorySeparatorChar), Answers.Dequeue(), "")
-                Dim oButtons = oForm.Controls.OfType(Of Button)().ToList()
-                Dim oButton = If(oButtons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = sAnswer), oButtons.FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No"))
-                If oButton Is Nothing Then oButton = oButtons.First()
+                Dim sAnswer As String = If(Answers.Count > 0 AndAlso Not bPath, Answers.Dequeue(), "")
+                Dim oButton = If(oBotoes.FirstOrDefault(Function(b) b.Text.Replace("&", "") = sAnswer), oBotoes.FirstOrDefault(Function(b) b.Text.Replace("&", "") = "No"))
+                If oButton Is Nothing Then oButton = oBotoes.First()
                 oButton.PerformClick()
-                Return True
+                Return
             End If
-            Dim oNome As ComboBox = oForm.Controls.Cast(Of Control)().SelectMany(Function(c) c.Controls.Cast(Of Control)().Concat({c})).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-            If oNome IsNot Nothing AndAlso oForm.Visible AndAlso oForm.GetType().Namespace = "System.Windows.Forms" Then
-                Dim sPath As String = If(Answers.Count > 0, Answers.Dequeue(), "")
-                Dim oBotoes = oForm.Controls.Cast(Of Control)().SelectMany(Function(c) c.Controls.Cast(Of Control)().Concat({c})).OfType(Of Button)().ToList()
-                If sPath = "" Then
-                    oBotoes.First(Function(b) b.Text.Replace("&", "") = "Cancel").PerformClick()
-                Else
-                    oNome.Text = sPath
+            Dim oNome As ComboBox = Todos(oForm).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If oNome IsNot Nothing AndAlso oForm.GetType().Namespace = "System.Windows.Forms" Then
+                If bPath Then
+                    oNome.Text = Answers.Dequeue()
                     oBotoes.First(Function(b) b.Text.Replace("&", "") = "Open" OrElse b.Text.Replace("&", "") = "Save").PerformClick()
+                Else
+                    oBotoes.First(Function(b) b.Text.Replace("&", "") = "Cancel").PerformClick()
                 End If
-                Return True
+                Return
             End If
         Next
-        Return False
+    End Sub
+
+    Public Shared Function Grid(ByVal oForm As Form) As GridGroupingControl
+        Return CType(oForm.Controls.Find("gridGroupingControl1", True)(0), GridGroupingControl)
+    End Function
+
+    Public Shared Function Botao(ByVal oForm As Form, ByVal sNome As String) As Button
+        Return CType(oForm.Controls.Find(sNome, True)(0), Button)
+    End Function
+
+    ''' <summary> Types sTexto into the cell of column sCol on grid row iRow and commits it; False when refused.
+    ''' </summary>
+    Public Shared Function Edita(ByVal oGrid As GridGroupingControl, ByVal iRow As Integer, ByVal sCol As String, ByVal sTexto As String) As Boolean
+        Dim oNomes = oGrid.TableDescriptor.VisibleColumns.Cast(Of Object)().Select(Function(c) CStr(c.Name)).ToList()
+        oGrid.TableControl.CurrentCell.MoveTo(iRow, oNomes.IndexOf(sCol) + 1)
+        oGrid.TableControl.CurrentCell.Renderer.ControlText = sTexto
+        Return oGrid.TableControl.CurrentCell.EndEdit()
+    End Function
+
+    ''' <summary> Grid row of the first shown record whose columns hold the given values ("COL=value"); -1 if none.
+    ''' </summary>
+    Public Shared Function Linha(ByVal oGrid As GridGroupingControl, ParamArray sFiltro As String()) As Integer
+        For Each oRec As Syncfusion.Grouping.Record In oGrid.Table.FilteredRecords
+            If sFiltro.All(Function(f) oRec.GetValue(f.Split("="c)(0)).ToString() = f.Split("="c)(1)) Then Return oGrid.Table.DisplayElements.IndexOf(oRec)
+        Next
+        Return -1
+    End Function
+
+    ''' <summary> Writes an .xlsx in the temp folder with a header row and text or number cells.
+    ''' </summary>
+    Public Shared Function Xlsx(ByVal sNome As String, ByVal sCabecalho As String(), ParamArray oLinhas As Object()()) As String
+        Dim sPath As String = IO.Path.Combine(IO.Path.GetTempPath(), sNome & ".xlsx")
+        Dim oWb As New NPOI.XSSF.UserModel.XSSFWorkbook()
+        Dim oWs = oWb.CreateSheet("Folha1")
+        For i As Integer = 0 To oLinhas.Length
+            Dim oValores As Object() = If(i = 0, sCabecalho, oLinhas(i - 1))
+            Dim oRow = oWs.CreateRow(i)
+            For j As Integer = 0 To oValores.Length - 1
+                If TypeOf oValores(j) Is Double Then
+                    oRow.CreateCell(j).SetCellValue(CDbl(oValores(j)))
+                ElseIf oValores(j) IsNot Nothing Then
+                    oRow.CreateCell(j).SetCellValue(CStr(oValores(j)))
+                End If
+            Next
+        Next
+        Using oFs As New IO.FileStream(sPath, IO.FileMode.Create)
+            oWb.Write(oFs)
+        End Using
+        Return sPath
     End Function
 End Class

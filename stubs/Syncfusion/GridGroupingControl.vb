@@ -240,7 +240,7 @@ Namespace Syncfusion.Windows.Forms.Grid.Grouping
 
         ''' <summary>Brings the DataGridView (columns, row count, bars) in line with the settings and data.</summary>
         Friend Sub Sync()
-            If mSyncing OrElse mInCommit Then Return
+            If mSyncing OrElse mInCommit OrElse IsDisposed Then Return
             mSyncing = True
             Try
                 If mRowsDirty Then
@@ -526,6 +526,8 @@ Namespace Syncfusion.Windows.Forms.Grid.Grouping
                 If cb IsNot Nothing AndAlso cb.FindStringExact(value) >= 0 Then
                     cb.SelectedIndex = cb.FindStringExact(value)
                 ElseIf c IsNot Nothing Then
+                    ' Text outside the list is kept as typed, for the form's validation to judge.
+                    If cb IsNot Nothing Then cb.DropDownStyle = ComboBoxStyle.DropDown
                     c.Text = value
                 End If
             End Set
@@ -739,24 +741,7 @@ Namespace Syncfusion.Windows.Forms.Grid.Grouping
         Public Function GetTableViewStyleInfo(rowIndex As Integer, colIndex As Integer) As GridTableCellStyleInfo
             Return GroupingControl.BuildStyle(rowIndex, colIndex)
         End Function
-        Public Overrides Function PreProcessMessage(ByRef msg As Message) As Boolean
-            Console.WriteLine("DBG PreProcessMessage " & msg.Msg)
-            Return MyBase.PreProcessMessage(msg)
-        End Function
-        Protected Overrides Function ProcessDialogKey(keyData As Keys) As Boolean
-            Console.WriteLine("DBG ProcessDialogKey " & keyData.ToString)
-            Return MyBase.ProcessDialogKey(keyData)
-        End Function
-        Protected Overrides Function ProcessKeyPreview(ByRef m As Message) As Boolean
-            Console.WriteLine("DBG ProcessKeyPreview " & m.Msg)
-            Return MyBase.ProcessKeyPreview(m)
-        End Function
-        Protected Overrides Function ProcessDataGridViewKey(e As KeyEventArgs) As Boolean
-            Console.WriteLine("DBG ProcessDataGridViewKey " & e.KeyData.ToString)
-            Return MyBase.ProcessDataGridViewKey(e)
-        End Function
         Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
-            Console.WriteLine("DBG ProcessCmdKey " & keyData.ToString)
             If GroupingControl.HandleKey(keyData) Then Return True
             Return MyBase.ProcessCmdKey(msg, keyData)
         End Function
