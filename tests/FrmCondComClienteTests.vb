@@ -128,14 +128,7 @@ Public Class FrmCondComClienteTests
             {UiHarness.Xlsx("cli-familia-ma", sCab, oBoa, New Object() {"C003", "G2", "F3", "A", "1"}), "Não existe a Familia F3 do Grupo G2."},
             {UiHarness.Xlsx("cli-desc-ma", sCab, oBoa, New Object() {"C003", "G3", "F3", "E", "1"}), "Coluna DESC com valor inválido <E>. Deverá estar contido em [A,B,C,D] ou vazio."},
             {UiHarness.Xlsx("cli-perc-ma", sCab, oBoa, New Object() {"C003", "G3", "F3", "B", "1+y"}), "Coluna PERC com valor inválido <1+y>."}}
-        For Each sFich As String In oCasos.Keys
-            mUi.Answers.Enqueue(sFich)
-        Next
-        Abre("admin", Sub(f)
-                          For i As Integer = 1 To oCasos.Count
-                              UiHarness.Botao(f, "btCmdImportar").PerformClick()
-                          Next
-                      End Sub)
+        mUi.Importa(Of FrmCondComCliente)(Function() New FrmCondComCliente(SdkSolutionTests.FichConfig).Editar("admin"), oCasos.Keys)
         Assert.Equal(oCasos.Values, mUi.Messages)
         Assert.Equal(0, CondC003().Rows.Count)
     End Sub

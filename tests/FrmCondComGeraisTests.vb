@@ -160,14 +160,7 @@ Public Class FrmCondComGeraisTests
             {UiHarness.Xlsx("grupo-ma", sCab, oBoa, New Object() {"2028-07-01", "ZZ", "F3", "", "", "", ""}), "Não existe o Grupo ZZ."},
             {UiHarness.Xlsx("familia-ma", sCab, oBoa, New Object() {"2028-07-01", "G3", "F1", "", "", "", ""}), "Não existe a Familia F1 do Grupo G3."},
             {UiHarness.Xlsx("desconto-ma", sCab, oBoa, New Object() {"2028-07-01", "G3", "F3", "", "", "10+x", ""}), "Coluna <C> com valor inválido <10+x>."}}
-        For Each sFich As String In oCasos.Keys
-            mUi.Answers.Enqueue(sFich)
-        Next
-        Abre("admin", Sub(f)
-                          For i As Integer = 1 To oCasos.Count
-                              UiHarness.Botao(f, "btCmdImportar").PerformClick()
-                          Next
-                      End Sub)
+        mUi.Importa(Of FrmCondComGerais)(Function() New FrmCondComGerais(SdkSolutionTests.FichConfig).Editar("admin"), oCasos.Keys)
         Assert.Equal(oCasos.Values, mUi.Messages)
         Assert.Equal(0, CondG3().Rows.Count)
     End Sub

@@ -83,6 +83,19 @@ Public Class UiHarness
         Next
     End Sub
 
+    ''' <summary> Runs the dialog and clicks Importar once for each file, answering the file dialog with it.
+    ''' </summary>
+    Public Sub Importa(Of T As Form)(ByVal editar As Func(Of SdkResult), ByVal sFicheiros As ICollection(Of String))
+        For Each sFich As String In sFicheiros
+            Answers.Enqueue(sFich)
+        Next
+        Run(Of T)(editar, Sub(f)
+                              For i As Integer = 1 To sFicheiros.Count
+                                  Botao(f, "btCmdImportar").PerformClick()
+                              Next
+                          End Sub)
+    End Sub
+
     Public Shared Function Grid(ByVal oForm As Form) As GridGroupingControl
         Return CType(oForm.Controls.Find("gridGroupingControl1", True)(0), GridGroupingControl)
     End Function

@@ -103,18 +103,19 @@ Namespace Syncfusion.Grouping
         End Function
     End Class
 
-    Public Class RecordsInTableCollectionEnumerator
+    ''' <summary>Enumerator over a list of T, with a typed Current.</summary>
+    Public Class ListEnumerator(Of T)
         Implements IEnumerator
-        Private ReadOnly mList As List(Of Record)
+        Private ReadOnly mList As List(Of T)
         Private mPos As Integer = -1
-        Friend Sub New(list As List(Of Record))
+        Friend Sub New(list As List(Of T))
             mList = list
         End Sub
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
             mPos += 1
             Return mPos < mList.Count
         End Function
-        Public ReadOnly Property Current As Record
+        Public ReadOnly Property Current As T
             Get
                 Return mList(mPos)
             End Get
@@ -126,6 +127,13 @@ Namespace Syncfusion.Grouping
         End Property
         Public Sub Reset() Implements IEnumerator.Reset
             mPos = -1
+        End Sub
+    End Class
+
+    Public Class RecordsInTableCollectionEnumerator
+        Inherits ListEnumerator(Of Record)
+        Friend Sub New(list As List(Of Record))
+            MyBase.New(list)
         End Sub
     End Class
 
@@ -156,28 +164,9 @@ Namespace Syncfusion.Grouping
     End Class
 
     Public Class SelectedRecordsCollectionEnumerator
-        Implements IEnumerator
-        Private ReadOnly mList As List(Of SelectedRecord)
-        Private mPos As Integer = -1
+        Inherits ListEnumerator(Of SelectedRecord)
         Friend Sub New(list As List(Of SelectedRecord))
-            mList = list
-        End Sub
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
-            mPos += 1
-            Return mPos < mList.Count
-        End Function
-        Public ReadOnly Property Current As SelectedRecord
-            Get
-                Return mList(mPos)
-            End Get
-        End Property
-        Private ReadOnly Property CurrentObj As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-        Public Sub Reset() Implements IEnumerator.Reset
-            mPos = -1
+            MyBase.New(list)
         End Sub
     End Class
 
