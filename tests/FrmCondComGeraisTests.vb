@@ -78,6 +78,21 @@ Public Class FrmCondComGeraisTests
     End Sub
 
     <Fact>
+    Public Sub EnterWalksTheEditableCells()
+        Abre("admin", Sub(f)
+                          Dim g = UiHarness.Grid(f)
+                          Dim oCell = g.TableControl.CurrentCell
+                          Dim sPassos As New List(Of String)
+                          oCell.MoveTo(2, 1)
+                          For i As Integer = 1 To 7
+                              g.TableControl.PreProcessMessage(Message.Create(g.TableControl.Handle, &H100, New IntPtr(Keys.Enter), IntPtr.Zero))
+                              sPassos.Add(oCell.RowIndex & ":" & g.TableControl.GetTableViewStyleInfo(oCell.RowIndex, oCell.ColIndex).TableCellIdentity.Column.Name)
+                          Next
+                          Assert.Equal({"2:GRUPO", "2:FAMILIA", "2:A", "2:B", "2:C", "2:D", "3:ENTVIGOR"}, sPassos)
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub NewRowIsValidatedAndGravarInsertsIt()
         Try
             Abre("admin", Sub(f)
