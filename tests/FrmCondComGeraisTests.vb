@@ -119,9 +119,10 @@ Public Class FrmCondComGeraisTests
     End Sub
 
     <Fact>
-    Public Sub RemoverTogglesTheMarkAndGravarDeletesAndUpdates()
+    Public Sub RemoverTogglesTheMarkAndGravarDeletesUpdatesAndInsertsRedatedRows()
         HelpDb.CondComGeraisInsert(#1/1/2028#, "G3", "F3", "1", "", "", "")
         HelpDb.CondComGeraisInsert(#2/1/2028#, "G3", "F3", "2", "", "", "")
+        HelpDb.CondComGeraisInsert(#3/1/2028#, "G3", "F3", "3", "", "", "")
         Try
             Abre("admin", Sub(f)
                               Dim g = UiHarness.Grid(f)
@@ -134,12 +135,15 @@ Public Class FrmCondComGeraisTests
                               Assert.Equal("S", g.Table.CurrentRecord.GetValue("CHANGED"))
                               UiHarness.Botao(f, "btCmdRemover").PerformClick()
                               Assert.True(UiHarness.Edita(g, UiHarness.Linha(g, "GRUPO=G3", "A=2"), "B", "3+1"))
+                              Dim iNova = UiHarness.Linha(g, "GRUPO=G3", "A=3")
+                              Assert.True(UiHarness.Edita(g, iNova, "ENTVIGOR", "2028-03-15"))
+                              Assert.Equal("N", g.Table.CurrentRecord.GetValue("CHANGED"))
+                              Assert.Equal(Color.FromArgb(102, 110, 152), g.TableControl.GetTableViewStyleInfo(iNova, 1).Interior.BackColor)
                               UiHarness.Botao(f, "btCmdGravar").PerformClick()
                               Assert.Equal("", HelpDb.NotNull(g.Table.Records.Cast(Of Syncfusion.Grouping.Record)().Select(Function(r) r.GetValue("CHANGED").ToString()).Max(), ""))
                           End Sub)
             Dim t = CondG3()
-            Assert.Equal(1, t.Rows.Count)
-            Assert.Equal("3+1", t.Rows(0)("B"))
+            Assert.Equal({"2028-02-01/2/3+1", "2028-03-01/3/", "2028-03-15/3/"}, t.Rows.Cast(Of DataRow)().Select(Function(r) CDate(r("ENTVIGOR")).ToString("yyyy-MM-dd") & "/" & r("A").ToString() & "/" & r("B").ToString()))
         Finally
             ApagaG3()
         End Try
