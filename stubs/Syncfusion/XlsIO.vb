@@ -170,7 +170,8 @@ Namespace Syncfusion.XlsIO
             For j = 0 To nCols - 1
                 Dim t As Type = GetType(String)
                 If options.HasFlag(ExcelExportDataTableOptions.DetectColumnTypes) Then
-                    Dim kinds = rows.Select(Function(r) r(j)).Where(Function(v) Not IsDBNull(v)).Select(Function(v) v.GetType).Distinct.ToList
+                    Dim jCol = j
+                    Dim kinds = rows.Select(Function(r) r(jCol)).Where(Function(v) Not IsDBNull(v)).Select(Function(v) v.GetType).Distinct.ToList
                     If kinds.Count = 1 AndAlso (kinds(0) Is GetType(Double) OrElse kinds(0) Is GetType(Date)) Then t = kinds(0)
                 End If
                 dt.Columns.Add(names(j), t)
