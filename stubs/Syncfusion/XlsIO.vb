@@ -193,21 +193,11 @@ Namespace Syncfusion.XlsIO
             If t = CellType.Formula Then
                 If Not computed Then Return "=" & cell.CellFormula
                 If mEval Is Nothing Then mEval = Sh.Workbook.GetCreationHelper().CreateFormulaEvaluator()
-                Dim v As NPOI.SS.UserModel.CellValue = Nothing
                 Try
-                    v = mEval.Evaluate(cell)
+                    t = mEval.EvaluateFormulaCell(cell) ' keeps the result as the cell's cached value
                 Catch
+                    t = cell.CachedFormulaResultType ' the value Excel saved, when NPOI cannot evaluate the formula
                 End Try
-                If v IsNot Nothing Then
-                    Select Case v.CellType
-                        Case CellType.Numeric : Return Number(cell, v.NumberValue)
-                        Case CellType.String : Return If(v.StringValue = "", DBNull.Value, v.StringValue)
-                        Case CellType.Boolean : Return v.BooleanValue
-                        Case CellType.Error : Return FormulaError.ForInt(v.ErrorValue).String
-                    End Select
-                    Return DBNull.Value
-                End If
-                t = cell.CachedFormulaResultType ' the value Excel saved, when NPOI cannot evaluate the formula
             End If
             Select Case t
                 Case CellType.Numeric : Return Number(cell, cell.NumericCellValue)
