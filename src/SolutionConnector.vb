@@ -1,4 +1,5 @@
 Imports System.Data.SqlClient
+Imports selnoTo.GALRONIX
 
 Namespace Global.evbeVia.GALRONIX
 
@@ -12,10 +13,10 @@ Namespace Global.evbeVia.GALRONIX
 
         Public Function AppOnOperacao(pIn As SdkInAppOperacao) As SdkResult
             If pIn.Operacao = SdkInAppOperacao.EnumOperacao.draneNix_CLOSE Then
-                selnoTo.GALRONIX.HelpDb.DbServer = String.Empty
-                selnoTo.GALRONIX.HelpDb.DbDataBase = String.Empty
-                selnoTo.GALRONIX.HelpDb.DbUserId = String.Empty
-                selnoTo.GALRONIX.HelpDb.DbPassword = String.Empty
+                HelpDb.DbServer = String.Empty
+                HelpDb.DbDataBase = String.Empty
+                HelpDb.DbUserId = String.Empty
+                HelpDb.DbPassword = String.Empty
                 Return New SdkResult(SdkResult.EnumResultType.success, "")
             End If
             Return AplicaConfiguracao(pIn.Empresa)
@@ -23,10 +24,10 @@ Namespace Global.evbeVia.GALRONIX
 
         Public Function Teste() As SdkResult
             Try
-                Using oConnection As New SqlConnection(selnoTo.GALRONIX.HelpDb.DbBuildConnectionString())
+                Using oConnection As New SqlConnection(HelpDb.DbBuildConnectionString())
                     oConnection.Open()
                 End Using
-                Return New SdkResult(SdkResult.EnumResultType.success, String.Format("Ligação a {0} / {1} OK", selnoTo.GALRONIX.HelpDb.DbServer, selnoTo.GALRONIX.HelpDb.DbDataBase))
+                Return New SdkResult(SdkResult.EnumResultType.success, String.Format("Ligação a {0} / {1} OK", HelpDb.DbServer, HelpDb.DbDataBase))
             Catch ex As Exception
                 Return New SdkResult(SdkResult.EnumResultType.error, ex.Message)
             End Try
@@ -41,10 +42,10 @@ Namespace Global.evbeVia.GALRONIX
             Try
                 Dim oEncripta As New isiKernel2022S.Encriptacao
                 Dim oIni As New isiKernel2022S.IniFile(sFichConfig)
-                selnoTo.GALRONIX.HelpDb.DbServer = oIni.Read("Servidor", "Ligação")
-                selnoTo.GALRONIX.HelpDb.DbDataBase = oIni.Read("Empresa", "Ligação")
-                selnoTo.GALRONIX.HelpDb.DbUserId = oIni.Read("Username", "Ligação")
-                selnoTo.GALRONIX.HelpDb.DbPassword = oEncripta.Desencripta(oIni.Read("PassWord", "Ligação"))
+                HelpDb.DbServer = oIni.Read("Servidor", "Ligação")
+                HelpDb.DbDataBase = oIni.Read("Empresa", "Ligação")
+                HelpDb.DbUserId = oIni.Read("Username", "Ligação")
+                HelpDb.DbPassword = oEncripta.Desencripta(oIni.Read("PassWord", "Ligação"))
             Catch ex As Exception
                 Return New SdkResult(SdkResult.EnumResultType.error, sFichConfig & vbCrLf & ex.Message)
             End Try

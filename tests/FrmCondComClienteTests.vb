@@ -4,10 +4,6 @@
 Public Class FrmCondComClienteTests
     Private ReadOnly mUi As New UiHarness
 
-    Public Sub New()
-        Call New SdkSolution().AppDefineParameters(New SdkInAplicacao With {.Empresa = SdkSolutionTests.FichConfig})
-    End Sub
-
     Private Sub Abre(ByVal sUser As String, ByVal steps As Action(Of FrmCondComCliente))
         mUi.Run(Of FrmCondComCliente)(Function() New FrmCondComCliente(SdkSolutionTests.FichConfig).Editar(sUser), steps)
     End Sub
@@ -141,16 +137,12 @@ Public Class FrmCondComClienteTests
         Abre("admin", Sub(f)
                           UiHarness.Botao(f, "btCmdExportar").PerformClick()
                           UiHarness.Botao(f, "btCmdImprimir").PerformClick()
-                          Dim oDoc = Application.OpenForms.OfType(Of PrintPreviewDialog)().Single().Document
-                          Dim oHeader = CType(oDoc.GetType().GetField("DrawGridPrintHeaderEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oDoc), [Delegate])
-                          sTitulo = CType(oHeader.Target, HelpGrid).mPrinterTitulo
+                          UiHarness.Impressao(sTitulo)
                       End Sub)
         Assert.Equal("Condições comerciais de cliente(s)", sTitulo)
-        Using oFs As New IO.FileStream(sFich, IO.FileMode.Open)
-            Dim oWs = New NPOI.HSSF.UserModel.HSSFWorkbook(oFs).GetSheetAt(0)
-            Assert.Equal("Cli. Nome", oWs.GetRow(0).GetCell(1).StringCellValue)
-            Assert.Equal(3, oWs.LastRowNum)
-        End Using
+        Dim oWs = UiHarness.FolhaXls(sFich)
+        Assert.Equal("Cli. Nome", oWs.GetRow(0).GetCell(1).StringCellValue)
+        Assert.Equal(3, oWs.LastRowNum)
     End Sub
 
     <Fact>

@@ -6,10 +6,6 @@ Imports Syncfusion.Windows.Forms.Grid.Grouping
 Public Class FrmCondComGeraisTests
     Private ReadOnly mUi As New UiHarness
 
-    Public Sub New()
-        Call New SdkSolution().AppDefineParameters(New SdkInAplicacao With {.Empresa = SdkSolutionTests.FichConfig})
-    End Sub
-
     Private Sub Abre(ByVal sUser As String, ByVal steps As Action(Of FrmCondComGerais), Optional ByVal sIni As String = Nothing)
         Dim sFich As String = If(sIni, SdkSolutionTests.FichConfig)
         mUi.Run(Of FrmCondComGerais)(Function() New FrmCondComGerais(sFich).Editar(sUser), steps)
@@ -191,12 +187,10 @@ Public Class FrmCondComGeraisTests
         mUi.Answers.Enqueue("No")
         Abre("admin", Sub(f) UiHarness.Botao(f, "btCmdExportar").PerformClick())
         Assert.Equal({"Pretende consultar o ficheiro xls?"}, mUi.Messages)
-        Using oFs As New IO.FileStream(sFich, IO.FileMode.Open)
-            Dim oWs = New NPOI.HSSF.UserModel.HSSFWorkbook(oFs).GetSheetAt(0)
-            Assert.Equal({"Data", "Grupo", "Grupo Nome", "Familia", "Familia Nome", "A", "B", "C", "D"}, oWs.GetRow(0).Cells.Select(Function(c) c.StringCellValue))
-            Assert.Equal(4, oWs.LastRowNum)
-            Assert.Contains("Dobradiças", Enumerable.Range(1, 4).Select(Function(i) oWs.GetRow(i).GetCell(4).StringCellValue))
-        End Using
+        Dim oWs = UiHarness.FolhaXls(sFich)
+        Assert.Equal({"Data", "Grupo", "Grupo Nome", "Familia", "Familia Nome", "A", "B", "C", "D"}, oWs.GetRow(0).Cells.Select(Function(c) c.StringCellValue))
+        Assert.Equal(4, oWs.LastRowNum)
+        Assert.Contains("Dobradiças", Enumerable.Range(1, 4).Select(Function(i) oWs.GetRow(i).GetCell(4).StringCellValue))
     End Sub
 
     <Fact>
@@ -204,10 +198,7 @@ Public Class FrmCondComGeraisTests
         Dim sTitulo As String = Nothing, oPaginas As New List(Of String)
         Abre("admin", Sub(f)
                           UiHarness.Botao(f, "btCmdImprimir").PerformClick()
-                          Dim oDlg = Application.OpenForms.OfType(Of PrintPreviewDialog)().Single()
-                          Dim oDoc = CType(oDlg.Document, Syncfusion.Windows.Forms.Grid.GridPrintDocumentAdv)
-                          Dim oHeader = CType(GetType(Syncfusion.Windows.Forms.Grid.GridPrintDocumentAdv).GetField("DrawGridPrintHeaderEvent", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oDoc), [Delegate])
-                          sTitulo = CType(oHeader.Target, HelpGrid).mPrinterTitulo
+                          Dim oDoc = UiHarness.Impressao(sTitulo)
                           AddHandler oDoc.DrawGridPrintFooter, Sub(s, e) oPaginas.Add(e.PageNumber & "/" & e.PageCount)
                           oDoc.PrintController = New System.Drawing.Printing.PreviewPrintController()
                           oDoc.Print()

@@ -10,6 +10,12 @@ Public Class UiHarness
     Public ReadOnly Messages As New List(Of String)
     Public Result As SdkResult
 
+    ''' <summary> Applies the shipped settings as the host does, so that a test may call HelpDb before the dialog opens.
+    ''' </summary>
+    Public Sub New()
+        Call New SdkSolution().AppDefineParameters(New SdkInAplicacao With {.Empresa = SdkSolutionTests.FichConfig})
+    End Sub
+
     ''' <summary> Runs editar (which shows the form modally), then steps on the open form, then closes it.
     ''' </summary>
     Public Sub Run(Of T As Form)(ByVal editar As Func(Of SdkResult), ByVal steps As Action(Of T))
@@ -95,6 +101,23 @@ Public Class UiHarness
                               Next
                           End Sub)
     End Sub
+
+    ''' <summary> The open print preview's document and the title HelpGrid prints in its header.
+    ''' </summary>
+    Public Shared Function Impressao(ByRef sTitulo As String) As Syncfusion.Windows.Forms.Grid.GridPrintDocumentAdv
+        Dim oDoc = CType(Application.OpenForms.OfType(Of PrintPreviewDialog)().Single().Document, Syncfusion.Windows.Forms.Grid.GridPrintDocumentAdv)
+        Dim oHeader = CType(oDoc.GetType().GetField("DrawGridPrintHeaderEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(oDoc), [Delegate])
+        sTitulo = CType(oHeader.Target, HelpGrid).mPrinterTitulo
+        Return oDoc
+    End Function
+
+    ''' <summary> The first sheet of an exported .xls file.
+    ''' </summary>
+    Public Shared Function FolhaXls(ByVal sFich As String) As NPOI.SS.UserModel.ISheet
+        Using oFs As New IO.FileStream(sFich, IO.FileMode.Open)
+            Return New NPOI.HSSF.UserModel.HSSFWorkbook(oFs).GetSheetAt(0)
+        End Using
+    End Function
 
     Public Shared Function Grid(ByVal oForm As Form) As GridGroupingControl
         Return CType(oForm.Controls.Find("gridGroupingControl1", True)(0), GridGroupingControl)
