@@ -90,6 +90,7 @@ Public Class FrmCondComCliente
 
 			Me.ShowDialog()
 		Catch ex As Exception
+			myResult.ResTipo = SdkResult.EnumResultType.error
 			myResult.ResMensagem = "Condições de Venda de Cliente:: Editar" & vbNewLine
 			myResult.ResMensagem &= ex.Message & vbNewLine
 			If Not IsNothing(ex.InnerException) Then
@@ -311,6 +312,7 @@ Public Class FrmCondComCliente
             gridGroupingControl1.RecordNavigationBar.AllowAddNew = False
 
             ' Sizes the last visible column to fill the remaining width.
+            RemoveHandler gridGroupingControl1.TableModel.QueryColWidth, AddressOf TableModel_QueryColWidth
             AddHandler gridGroupingControl1.TableModel.QueryColWidth, AddressOf TableModel_QueryColWidth
 
             '----------------------------------
@@ -404,13 +406,9 @@ Public Class FrmCondComCliente
                     Dim myValue As String = myCurCell.Renderer.ControlText
                     Dim myRes As SdkResult = Me.ValidarDesconto(myValue)
                     If myRes.ResTipo <> SdkResult.EnumResultType.success Then
-                        ' Clearing CHANGED keeps this record out of the next save and out of the
-                        ' pending-changes check. It also drops any "D" deletion mark on the row.
+                        ' The edit is refused; the row keeps its earlier mark.
                         myCurCell.SetError("Dados inválidos na coluna <Desconto>.")
-                        Dim v = gridGroupingControl1.Table.CurrentRecord
-                        If Not IsNothing(v) Then
-                            v.SetValue("CHANGED", "")
-                        End If
+                        e.Inner.Cancel = True
                     Else
                     End If
             End Select
@@ -476,7 +474,7 @@ Public Class FrmCondComCliente
     End Function
 
     ''' <summary>
-    ''' Writes only the records that pass the current filter: "S" becomes an update and "D" a
+    ''' Writes every record, including those hidden by the filter: "S" becomes an update and "D" a
     ''' delete. Unflagged records are skipped.
     ''' </summary>
     Private Function OperGravar(grd As Syncfusion.Windows.Forms.Grid.Grouping.GridGroupingControl) As SdkResult
@@ -484,7 +482,7 @@ Public Class FrmCondComCliente
         Try
             With grd.Table
                 Dim myRec As Syncfusion.Grouping.Record
-                For Each myRec In .FilteredRecords
+                For Each myRec In .Records
                     Dim myID As Integer = 0
                     ' A missing or non-numeric ID leaves myID at 0.
                     Integer.TryParse(myRec.GetValue("ID").ToString(), myID)
@@ -557,9 +555,9 @@ Public Class FrmCondComCliente
     ''' </summary>
     Private Function OperImportar(filename As String) As SdkResult
         Dim myResult As New SdkResult(SdkResult.EnumResultType.success, "Importação terminou com êxito.")
+        'Start the Excel application
+        Dim myExcelEngine As ExcelEngine = New ExcelEngine()
         Try
-            'Start the Excel application
-            Dim myExcelEngine As ExcelEngine = New ExcelEngine()
             'Reference Excel Application
             Dim myExcelApp As IApplication = myExcelEngine.Excel
             myExcelApp.DefaultVersion = ExcelVersion.Excel2013
@@ -655,12 +653,12 @@ Public Class FrmCondComCliente
                     Dim myDtCond As DataTable = HelpDb.CondComClienteGenericGet("CLIENTE='" + SqlLiteral(row("CLIENTE").ToString()) + "' AND FAMILIA='" + SqlLiteral(row("FAMILIA").ToString()) + "' AND GRUPO='" + SqlLiteral(row("GRUPO").ToString()) + "' ", "")
                     If myDtCond.Rows.Count = 0 Then
                         ' A combination with no stored condition is inserted.
-                        HelpDb.CondComClientesInsert(row("CLIENTE").ToString(), row("GRUPO").ToString(), row("FAMILIA").ToString(), row("DESC").ToString(), row("PERC").ToString())
+                        HelpDb.CondComClientesInsert(row("CLIENTE").ToString(), row("GRUPO").ToString(), row("FAMILIA").ToString(), row("DESC").ToString().Trim, row("PERC").ToString())
                     Else
                         Dim myID As Integer = 0
                         Dim myRow As DataRow = myDtCond.Rows(0)
                         Integer.TryParse(myRow("ID").ToString(), myID)
-                        HelpDb.CondComClientesUpdate(myID, row("DESC").ToString(), row("PERC").ToString())
+                        HelpDb.CondComClientesUpdate(myID, row("DESC").ToString().Trim, row("PERC").ToString())
                     End If
 
                 Next
@@ -669,12 +667,6 @@ Public Class FrmCondComCliente
             'No more access to Excel Work
             myExcelWork.Close()
 
-            'No More Error Throwing to avoid Ghost Processes
-            myExcelEngine.ThrowNotSavedOnDestroy = False
-            ' With the flag off, disposing the engine does not raise an error for the unsaved
-            ' workbook.
-            myExcelEngine.Dispose()
-
         Catch ex As Exception
             myResult.ResTipo = SdkResult.EnumResultType.error
             myResult.ResMensagem = "Surgiram problemas na importação de " + filename + "." & vbNewLine
@@ -682,6 +674,12 @@ Public Class FrmCondComCliente
             If Not IsNothing(ex.InnerException) Then
                 myResult.ResMensagem &= vbNewLine & ex.InnerException.Message
             End If
+        Finally
+            'No More Error Throwing to avoid Ghost Processes
+            myExcelEngine.ThrowNotSavedOnDestroy = False
+            ' With the flag off, disposing the engine does not raise an error for the unsaved
+            ' workbook. Disposing also closes a workbook left open by an exception.
+            myExcelEngine.Dispose()
         End Try
         Return myResult
     End Function

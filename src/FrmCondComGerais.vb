@@ -82,6 +82,7 @@ Partial Public Class FrmCondComGerais
             '
             ShowDialog()
         Catch ex As Exception
+            oRes.ResTipo = SdkResult.EnumResultType.error
             oRes.ResMensagem = "Condições de Venda Gerais:: Editar" & vbCrLf
             oRes.ResMensagem &= ex.Message & vbCrLf
             If Not IsNothing(ex.InnerException) Then
@@ -332,6 +333,7 @@ Partial Public Class FrmCondComGerais
             ' Only editors get the add-new row.
             gridGroupingControl1.RecordNavigationBar.AllowAddNew = mPermiteEdicao
 
+            RemoveHandler gridGroupingControl1.TableModel.QueryColWidth, AddressOf TableModel_QueryColWidth
             AddHandler gridGroupingControl1.TableModel.QueryColWidth, AddressOf TableModel_QueryColWidth
 
             For Each oGridColDesc As GridColumnDescriptor In gridGroupingControl1.TableDescriptor.Columns
@@ -465,6 +467,8 @@ Partial Public Class FrmCondComGerais
                         If sGrupoRec.ToUpper <> sGrupo.ToUpper Then
                             oRecord.SetValue("FAMILIA", "")
                             oRecord.SetValue("FMDESCR", "")
+                            ' As with the date, a stored row with another group is saved as new.
+                            If oRecord.Kind = Syncfusion.Grouping.DisplayElementKind.Record Then oRecord.SetValue("CHANGED", "N")
                         End If
                     End If
                 End If
@@ -494,6 +498,7 @@ Partial Public Class FrmCondComGerais
                 Else
                     If Not IsNothing(oRecord) Then
                         oRecord.SetValue("FMDESCR", sDescr)
+                        If oRecord.Kind = Syncfusion.Grouping.DisplayElementKind.Record AndAlso oRecord.GetValue("FAMILIA").ToString.ToUpper <> sCodigo.ToUpper Then oRecord.SetValue("CHANGED", "N")
                     End If
                     currentcell.Renderer.ControlText = currentcell.Renderer.ControlText.ToUpper
                 End If
@@ -700,9 +705,8 @@ Partial Public Class FrmCondComGerais
 
         Try
             Dim gTable As GridTable = grd.Table
-            ' Only records passing the current filter bar are visited. Pending changes in rows
-            ' hidden by the filter are not written.
-            Dim oFilteredRecords As RecordsInTableCollectionEnumerator = gTable.FilteredRecords.GetEnumerator
+            ' Every record is visited, including rows hidden by the filter bar.
+            Dim oFilteredRecords As RecordsInTableCollectionEnumerator = gTable.Records.GetEnumerator
             While oFilteredRecords.MoveNext()
                 Dim oRecord As Syncfusion.Grouping.Record = oFilteredRecords.Current
 
@@ -719,7 +723,7 @@ Partial Public Class FrmCondComGerais
                 Select Case sChg
                     Case "N"
                         Dim dtVig As Date
-                        Dim sVig As String = oRecord.GetValue("ENTVIGOR").ToString
+                        Dim sVig As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:yyyy-MM-dd}", oRecord.GetValue("ENTVIGOR"))
 
                         ' The first ten characters must hold the date in one of the sPatterns
                         ' layouts. A shorter value makes Substring throw, which ends the save at
@@ -738,7 +742,7 @@ Partial Public Class FrmCondComGerais
                             HelpDb.CondComGeraisUpdate(iID, sA, sB, sC, sD)
                         Else
                             Dim dtVig As Date
-                            Dim sVig As String = oRecord.GetValue("ENTVIGOR").ToString
+                            Dim sVig As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:yyyy-MM-dd}", oRecord.GetValue("ENTVIGOR"))
 
                             sVig = sVig.Substring(0, 10) & " 00:00:00"
                             Date.TryParseExact(sVig.Substring(0, 10), sPatterns, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dtVig)
@@ -809,10 +813,10 @@ Partial Public Class FrmCondComGerais
     Private Function OperImportar(ByVal filename As String) As SdkResult
         Dim oRes As New SdkResult(SdkResult.EnumResultType.success, "Importação terminou com êxito.")
         Dim sPatterns() As String = {"d-MM-yyyy", "yyyy-MM-dd", "dd-MM-yyyy", "dd-M-yyyy", "d-M-yyyy"}
+        ' Efectua leitura dos dados do ficheiro
+        Dim xlsEng As New Syncfusion.XlsIO.ExcelEngine
 
         Try
-            ' Efectua leitura dos dados do ficheiro
-            Dim xlsEng As New Syncfusion.XlsIO.ExcelEngine
             Dim xlsApp As Syncfusion.XlsIO.IApplication = xlsEng.Excel
             xlsApp.DefaultVersion = Syncfusion.XlsIO.ExcelVersion.Excel2013
             Dim wb As Syncfusion.XlsIO.IWorkbook = xlsApp.Workbooks.Open(filename)
@@ -915,7 +919,7 @@ Partial Public Class FrmCondComGerais
                 ' the database untouched. An exception inside this loop leaves the earlier rows
                 ' written.
                 For Each oDrP As DataRow In mDtImport.Rows
-                    Dim sCurrData As String = oDrP("DATA").ToString.Substring(0, 10) & " 00:00:00"
+                    Dim sCurrData As String = String.Format(Globalization.CultureInfo.InvariantCulture, "{0:yyyy-MM-dd}", oDrP("DATA")).Substring(0, 10) & " 00:00:00"
                     ' A stored row with the same date, family and group has its A to D updated;
                     ' otherwise a new row is inserted. With several matches only the first is
                     ' updated. Style 102 is SQL Server's year-first ANSI date format.
@@ -948,10 +952,6 @@ Partial Public Class FrmCondComGerais
             End If
 
             wb.Close()
-            ' Without this, disposing an engine that holds an unsaved workbook raises an
-            ' exception.
-            xlsEng.ThrowNotSavedOnDestroy = False
-            xlsEng.Dispose()
 
         Catch ex As Exception
             oRes.ResTipo = SdkResult.EnumResultType.error
@@ -960,6 +960,11 @@ Partial Public Class FrmCondComGerais
             If Not IsNothing(ex.InnerException) Then
                 oRes.ResMensagem &= vbCrLf & ex.InnerException.Message
             End If
+        Finally
+            ' Without this, disposing an engine that holds an unsaved workbook raises an
+            ' exception. Disposing also closes a workbook left open by an exception.
+            xlsEng.ThrowNotSavedOnDestroy = False
+            xlsEng.Dispose()
         End Try
 
         Return oRes

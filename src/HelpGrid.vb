@@ -46,8 +46,11 @@ Public Class HelpGrid
                 exp.ExportGroupPlusMinus = False
                 exp.ExportRecordPlusMinus = False
 
-                exp.GroupingGridToExcel(grd, strFileName.FileName, ConverterOptions.Default)		    'Exporting GridGroupingControl to MS Excel
-                exp.Dispose()
+                Try
+                    exp.GroupingGridToExcel(grd, strFileName.FileName, ConverterOptions.Default)		    'Exporting GridGroupingControl to MS Excel
+                Finally
+                    exp.Dispose()
+                End Try
                 Cursor.Current = Cursors.Default
                 If (MessageBox.Show("Pretende consultar o ficheiro xls?", "Exportação para Excel", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes) Then
                     ' With only a file name, .NET Framework starts it through the shell, so the
@@ -55,6 +58,7 @@ Public Class HelpGrid
                     Dim p As New Process
                     p.StartInfo.FileName = strFileName.FileName
                     p.Start()
+                    p.Dispose()
                 End If
             End If
 
@@ -119,6 +123,7 @@ Public Class HelpGrid
             Dim ptf As New PointF(((e.DrawRectangle.Width - sizf.Width) - 20), (box.Y + 5))
             Dim bmp As New Bitmap(mPrinterLogoFile)
             e.Graphics.DrawImage(bmp, New RectangleF(ptf, sizf))
+            bmp.Dispose()
         End If
 
         Dim clr As Color = System.Drawing.Color.FromArgb(44, 71, 120)
@@ -147,6 +152,7 @@ Public Class HelpGrid
         font.Dispose()
         strFormat.Dispose()
         pen.Dispose()
+        brush.Dispose()
     End Sub
     Public Sub pd_DrawGridPrintFooter(ByVal sender As Object, ByVal e As GridPrintHeaderFooterTemplateArgs)
         Dim box As Rectangle = e.DrawRectangle

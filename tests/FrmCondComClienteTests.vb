@@ -61,7 +61,7 @@ Public Class FrmCondComClienteTests
                           Assert.True(UiHarness.Edita(g, iRow, "PERC", "10+5"))
                           Assert.False(UiHarness.Edita(g, iRow, "PERC", "10+x"))
                           Assert.Equal("Dados inválidos na coluna <Desconto>.", CType(g.TableControl, DataGridView).CurrentCell.ErrorText)
-                          Assert.Equal("", g.Table.CurrentRecord.GetValue("CHANGED"))
+                          Assert.Equal("S", g.Table.CurrentRecord.GetValue("CHANGED"))
                           Assert.Equal("10+5", g.Table.CurrentRecord.GetValue("PERC"))
                       End Sub)
     End Sub
@@ -85,6 +85,8 @@ Public Class FrmCondComClienteTests
                               UiHarness.Botao(f, "btCmdRemover").PerformClick()
                               Assert.Equal(2, g.Table.Records.Cast(Of Syncfusion.Grouping.Record)().Count(Function(r) r.GetValue("CHANGED").ToString() = "S" AndAlso r.GetValue("CLIENTE").ToString() = "C003" AndAlso r.GetValue("GRUPO").ToString() <> "G1"))
                               UiHarness.Botao(f, "btCmdRemover").PerformClick()
+                              ' The filter bar hides the marked rows; Gravar still writes them.
+                              CType(g.Controls.Find("filter_CLIENTE", True)(0), ComboBox).SelectedItem = "C001"
                               UiHarness.Botao(f, "btCmdGravar").PerformClick()
                           End Sub)
             Assert.Equal({"Gravação terminou com êxito."}, mUi.Messages)

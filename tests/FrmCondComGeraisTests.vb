@@ -121,6 +121,8 @@ Public Class FrmCondComGeraisTests
         HelpDb.CondComGeraisInsert(#3/1/2028#, "G3", "F3", "3", "", "", "")
         Try
             Abre("admin", Sub(f)
+                              ' A day-first culture writes dates with slashes.
+                              Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-PT")
                               Dim g = UiHarness.Grid(f)
                               Dim iRow = UiHarness.Linha(g, "GRUPO=G3", "A=1")
                               g.TableControl.CurrentCell.MoveTo(iRow, 1)
@@ -135,6 +137,8 @@ Public Class FrmCondComGeraisTests
                               Assert.True(UiHarness.Edita(g, iNova, "ENTVIGOR", "2028-03-15"))
                               Assert.Equal("N", g.Table.CurrentRecord.GetValue("CHANGED"))
                               Assert.Equal(Color.FromArgb(102, 110, 152), g.TableControl.GetTableViewStyleInfo(iNova, 1).Interior.BackColor)
+                              ' The filter bar hides the marked rows; Gravar still writes them.
+                              CType(g.Controls.Find("filter_GRUPO", True)(0), ComboBox).SelectedItem = "G1"
                               UiHarness.Botao(f, "btCmdGravar").PerformClick()
                               Assert.Equal("", HelpDb.NotNull(g.Table.Records.Cast(Of Syncfusion.Grouping.Record)().Select(Function(r) r.GetValue("CHANGED").ToString()).Max(), ""))
                           End Sub)
@@ -150,18 +154,46 @@ Public Class FrmCondComGeraisTests
         HelpDb.CondComGeraisInsert(#5/2/2028#, "G3", "F3", "1", "", "", "")
         Dim sCab = {"DATA", "GRUPO", "FAMILIA", "A", "B", "C", "D"}
         Dim sFich = UiHarness.Xlsx("importa-gerais", sCab, New Object() {"2028-05-01", "G3", "F3", "5", "", "", ""}, New Object() {"2028-05-02", "G3", "F3", "9", "1", "", ""})
+        Dim sDatas = UiHarness.Xlsx("importa-gerais-datas", sCab, New Object() {#5/1/2028#, "G3", "F3", "4", "", "", ""}, New Object() {#5/3/2028#, "G3", "F3", "6", "", "", ""})
         Try
             mUi.Answers.Enqueue(sFich)
+            mUi.Answers.Enqueue(sDatas)
             Abre("admin", Sub(f)
                               UiHarness.Botao(f, "btCmdImportar").PerformClick()
                               Assert.NotEqual(-1, UiHarness.Linha(UiHarness.Grid(f), "GRUPO=G3", "A=5"))
+                              ' Date cells, read in a day-first culture.
+                              Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-PT")
+                              UiHarness.Botao(f, "btCmdImportar").PerformClick()
                           End Sub)
-            Assert.Contains("Importação terminou com êxito.", mUi.Messages)
+            Assert.Equal({"Importação terminou com êxito.", "Importação terminou com êxito."}, mUi.Messages)
             Dim t = CondG3()
-            Assert.Equal({"5", "9"}, t.Rows.Cast(Of DataRow)().Select(Function(r) r("A").ToString()))
+            Assert.Equal({"2028-05-01/4", "2028-05-02/9", "2028-05-03/6"}, t.Rows.Cast(Of DataRow)().Select(Function(r) CDate(r("ENTVIGOR")).ToString("yyyy-MM-dd") & "/" & r("A").ToString()))
             Assert.Equal("1", t.Rows(1)("B"))
         Finally
             ApagaG3()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChangedGroupAndFamilyOfAStoredRowAreSavedAsANewCondition()
+        HelpDb.CondComGeraisInsert(#4/1/2028#, "G3", "F3", "4", "", "", "")
+        Try
+            Abre("admin", Sub(f)
+                              Dim g = UiHarness.Grid(f)
+                              Dim iRow = UiHarness.Linha(g, "GRUPO=G3")
+                              Assert.True(UiHarness.Edita(g, iRow, "GRUPO", "G2"))
+                              Assert.Equal("", g.Table.CurrentRecord.GetValue("FAMILIA"))
+                              Assert.True(UiHarness.Edita(g, iRow, "FAMILIA", "F2"))
+                              Assert.Equal("N", g.Table.CurrentRecord.GetValue("CHANGED"))
+                              UiHarness.Botao(f, "btCmdGravar").PerformClick()
+                          End Sub)
+            Dim t = HelpDb.CondComGeraisGenericGet("GRUPO='G2' AND FAMILIA='F2'", "")
+            Assert.Equal({"2028-04-01/4"}, t.Rows.Cast(Of DataRow)().Select(Function(r) CDate(r("ENTVIGOR")).ToString("yyyy-MM-dd") & "/" & r("A").ToString()))
+        Finally
+            ApagaG3()
+            For Each oRow As DataRow In HelpDb.CondComGeraisGenericGet("GRUPO='G2' AND FAMILIA='F2'", "").Rows
+                HelpDb.CondComGeraisDelete(CInt(oRow("ID")))
+            Next
         End Try
     End Sub
 

@@ -145,18 +145,23 @@ Public Class UiHarness
         Return -1
     End Function
 
-    ''' <summary> Writes an .xlsx in the temp folder with a header row and text or number cells.
+    ''' <summary> Writes an .xlsx in the temp folder with a header row and text, number or date cells.
     ''' </summary>
     Public Shared Function Xlsx(ByVal sNome As String, ByVal sCabecalho As String(), ParamArray oLinhas As Object()()) As String
         Dim sPath As String = IO.Path.Combine(IO.Path.GetTempPath(), sNome & ".xlsx")
         Dim oWb As New NPOI.XSSF.UserModel.XSSFWorkbook()
         Dim oWs = oWb.CreateSheet("Folha1")
+        Dim oEstiloData = oWb.CreateCellStyle()
+        oEstiloData.DataFormat = 14
         For i As Integer = 0 To oLinhas.Length
             Dim oValores As Object() = If(i = 0, sCabecalho, oLinhas(i - 1))
             Dim oRow = oWs.CreateRow(i)
             For j As Integer = 0 To oValores.Length - 1
                 If TypeOf oValores(j) Is Double Then
                     oRow.CreateCell(j).SetCellValue(CDbl(oValores(j)))
+                ElseIf TypeOf oValores(j) Is Date Then
+                    oRow.CreateCell(j).SetCellValue(CDate(oValores(j)))
+                    oRow.GetCell(j).CellStyle = oEstiloData
                 ElseIf oValores(j) IsNot Nothing Then
                     oRow.CreateCell(j).SetCellValue(CStr(oValores(j)))
                 End If
