@@ -142,10 +142,8 @@ Public Class FrmCondComCliente
         Dim myResposta As Boolean = False
         Dim myResult As MsgBoxResult = MsgBoxResult.No
         If Me.ExistemAlteracoesPendentes Then
-            ' The style flags add up to YesNoCancel: AbortRetryIgnore (2) Or OkCancel (1) = 3,
-            ' which is why the cases test Yes, No and Cancel. With no pending changes, myResult
-            ' stays No and the export proceeds.
-            myResult = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+            ' With no pending changes, myResult stays No and the export proceeds.
+            myResult = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
         End If
         Select Case myResult
             ' Yes saves and reloads the grid before exporting, so the file reflects the saved
@@ -164,7 +162,7 @@ Public Class FrmCondComCliente
         If Me.ExistemAlteracoesPendentes Then
             ' Same Yes/No/Cancel prompt as in export. Yes saves and reloads the grid before
             ' printing.
-            myResult = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+            myResult = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
         End If
         Select Case myResult
             Case MsgBoxResult.Yes : Me.btCmdGravar.PerformClick() : myResposta = True
@@ -186,7 +184,7 @@ Public Class FrmCondComCliente
             If Me.ExistemAlteracoesPendentes Then
                 ' Same Yes/No/Cancel prompt. Yes saves first, so pending edits are not lost when
                 ' the grid is reloaded after the import.
-                myOption = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+                myOption = MsgBox("Existem alterações pendentes de gravação." & vbNewLine & "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
             End If
             Select Case myOption
                 Case MsgBoxResult.Yes : Me.btCmdGravar.PerformClick() : myResposta = True

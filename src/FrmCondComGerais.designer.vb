@@ -233,12 +233,12 @@ Partial Class FrmCondComGerais
         Me.gridGroupingControl1.AlphaBlendSelectionColor = System.Drawing.Color.FromArgb(CType(CType(64, Byte), Integer), CType(CType(0, Byte), Integer), CType(CType(120, Byte), Integer), CType(CType(215, Byte), Integer))
         Me.gridGroupingControl1.BackColor = System.Drawing.SystemColors.Window
         Me.gridGroupingControl1.BorderStyle = System.Windows.Forms.BorderStyle.None
-        Me.gridGroupingControl1.ColorStyles = CType(5, Syncfusion.Windows.Forms.ColorStyles)
+        Me.gridGroupingControl1.ColorStyles = Syncfusion.Windows.Forms.ColorStyles.Metro
         Me.gridGroupingControl1.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.gridGroupingControl1.GridVisualStyles = CType(5, Syncfusion.Windows.Forms.GridVisualStyles)
+        Me.gridGroupingControl1.GridVisualStyles = Syncfusion.Windows.Forms.GridVisualStyles.Metro
         Me.gridGroupingControl1.Location = New System.Drawing.Point(10, 72)
         Me.gridGroupingControl1.Name = "gridGroupingControl1"
-        Me.gridGroupingControl1.ShowCurrentCellBorderBehavior = CType(4, Syncfusion.Windows.Forms.Grid.GridShowCurrentCellBorder)
+        Me.gridGroupingControl1.ShowCurrentCellBorderBehavior = Syncfusion.Windows.Forms.Grid.GridShowCurrentCellBorder.GrayWhenLostFocus
         Me.gridGroupingControl1.Size = New System.Drawing.Size(1073, 449)
         Me.gridGroupingControl1.TabIndex = 123
         Me.gridGroupingControl1.Text = "gridGroupingControl1"

@@ -139,11 +139,9 @@ Partial Public Class FrmCondComGerais
         Dim iMr As MsgBoxResult = MsgBoxResult.No
 
         If ExistemAlteracoesPendentes() Then
-            ' AbortRetryIgnore (2) Or OkCancel (1) gives 3, the Yes/No/Cancel button set, which is
-            ' why the cases test Yes, No and Cancel. With no pending changes iMr stays No and the
-            ' export goes ahead without asking.
+            ' With no pending changes iMr stays No and the export goes ahead without asking.
             iMr = MsgBox("Existem alterações pendentes de gravação." & vbCrLf & _
-                         "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+                         "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
         End If
         Select Case iMr
             Case MsgBoxResult.Yes
@@ -172,7 +170,7 @@ Partial Public Class FrmCondComGerais
         If ExistemAlteracoesPendentes() Then
             ' Same Yes/No/Cancel prompt as in export. Cancel skips printing.
             iMr = MsgBox("Existem alterações pendentes de gravação." & vbCrLf & _
-                         "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+                         "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
         End If
         Select Case iMr
             Case MsgBoxResult.Yes
@@ -203,7 +201,7 @@ Partial Public Class FrmCondComGerais
             ' import rebuilds the grid from the database and loses unsaved marks.
             If ExistemAlteracoesPendentes() Then
                 iMr = MsgBox("Existem alterações pendentes de gravação." & vbCrLf & _
-                             "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.AbortRetryIgnore Or MsgBoxStyle.OkCancel, cTituloForm)
+                             "Pretende gravar?", MsgBoxStyle.Question Or MsgBoxStyle.YesNoCancel, cTituloForm)
             End If
             Select Case iMr
                 Case MsgBoxResult.Yes
@@ -292,7 +290,7 @@ Partial Public Class FrmCondComGerais
             gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.DataSource = mDtGrupos
             gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.DisplayMember = "Codigo"
             gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.ValueMember = "Codigo"
-            gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.ShowButtons = CType(3, Syncfusion.Windows.Forms.Grid.GridShowButtons)
+            gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.ShowButtons = Syncfusion.Windows.Forms.Grid.GridShowButtons.ShowCurrentRow
             gridGroupingControl1.TableDescriptor.Columns("GRUPO").Appearance.AnyRecordFieldCell.DropDownStyle = Syncfusion.Windows.Forms.Grid.GridDropDownStyle.Exclusive
 
             gridGroupingControl1.TableDescriptor.Columns("GRDESCR").HeaderText = "Grupo Nome"
@@ -322,9 +320,9 @@ Partial Public Class FrmCondComGerais
 
             gridGroupingControl1.TopLevelGroupOptions.ShowCaption = False
 
-            gridGroupingControl1.GridVisualStyles = CType(12, Syncfusion.Windows.Forms.GridVisualStyles)
+            gridGroupingControl1.GridVisualStyles = Syncfusion.Windows.Forms.GridVisualStyles.Office2016DarkGray
 
-            gridGroupingControl1.GridOfficeScrollBars = CType(2, Syncfusion.Windows.Forms.OfficeScrollBars)
+            gridGroupingControl1.GridOfficeScrollBars = Syncfusion.Windows.Forms.OfficeScrollBars.Metro
             gridGroupingControl1.WantTabKey = False
 
             gridGroupingControl1.ShowNavigationBar = True
