@@ -1,6 +1,6 @@
-Imports syncfusion.GridHelperClasses
+Imports Syncfusion.GridHelperClasses
 Imports Syncfusion.Grouping
-Imports syncfusion.Windows.Forms.Grid
+Imports Syncfusion.Windows.Forms.Grid
 Imports Syncfusion.Windows.Forms.Grid.Grouping
 
 Partial Public Class FrmCondComGerais
@@ -604,10 +604,10 @@ Partial Public Class FrmCondComGerais
         ' A discount may be a chain such as "10+5+2.5". Each part split on "+" must parse as a
         ' Double in the current culture. Empty input and empty parts, as in "10++5", are accepted.
         If sBuffer.Length > 0 Then
-            Dim scAT() As String = sBuffer.Trim.Split("+"c)
+            Dim sTermos() As String = sBuffer.Trim.Split("+"c)
 
-            For i As Integer = 0 To scAT.Length - 1
-                Dim sVal As String = scAT(i).Trim
+            For i As Integer = 0 To sTermos.Length - 1
+                Dim sVal As String = sTermos(i).Trim
 
                 If sVal.Length > 0 Then
                     Dim dVal As Double = 0
@@ -704,9 +704,9 @@ Partial Public Class FrmCondComGerais
         Try
             Dim gTable As GridTable = grd.Table
             ' Every record is visited, including rows hidden by the filter bar.
-            Dim oFilteredRecords As RecordsInTableCollectionEnumerator = gTable.Records.GetEnumerator
-            While oFilteredRecords.MoveNext()
-                Dim oRecord As Syncfusion.Grouping.Record = oFilteredRecords.Current
+            Dim oRecords As RecordsInTableCollectionEnumerator = gTable.Records.GetEnumerator
+            While oRecords.MoveNext()
+                Dim oRecord As Syncfusion.Grouping.Record = oRecords.Current
 
                 Dim iID As Integer = 0
                 ' A blank or non-numeric ID leaves iID at 0, which the cases below treat as not

@@ -27,12 +27,12 @@ Public Class HelpGrid
     Public Sub FuncExportExcel(ByVal grd As GridGroupingControl)
         Try
 
-            Dim strFileName As New SaveFileDialog
-            strFileName.Filter = "Files(*.XLS)|*.XLS"
-            strFileName.AddExtension = True
-            strFileName.DefaultExt = ".XLS"
+            Dim saveFileDlg As New SaveFileDialog
+            saveFileDlg.Filter = "Files(*.XLS)|*.XLS"
+            saveFileDlg.AddExtension = True
+            saveFileDlg.DefaultExt = ".XLS"
             ' Nothing is exported unless the user closes the dialog with OK.
-            If strFileName.ShowDialog() = DialogResult.OK And strFileName.CheckPathExists = True Then
+            If saveFileDlg.ShowDialog() = DialogResult.OK And saveFileDlg.CheckPathExists = True Then
                 ' The cursor is reset both after the export and in the Catch, so an error during
                 ' conversion does not leave the wait cursor showing.
                 Cursor.Current = Cursors.WaitCursor
@@ -47,7 +47,7 @@ Public Class HelpGrid
                 exp.ExportRecordPlusMinus = False
 
                 Try
-                    exp.GroupingGridToExcel(grd, strFileName.FileName, ConverterOptions.Default)		    'Exporting GridGroupingControl to MS Excel
+                    exp.GroupingGridToExcel(grd, saveFileDlg.FileName, ConverterOptions.Default)		    'Exporting GridGroupingControl to MS Excel
                 Finally
                     exp.Dispose()
                 End Try
@@ -56,7 +56,7 @@ Public Class HelpGrid
                     ' With only a file name, .NET Framework starts it through the shell, so the
                     ' file opens in whatever program is registered for .XLS.
                     Dim p As New Process
-                    p.StartInfo.FileName = strFileName.FileName
+                    p.StartInfo.FileName = saveFileDlg.FileName
                     p.Start()
                     p.Dispose()
                 End If
