@@ -350,7 +350,7 @@ Public Class FrmCondComCliente
 
             myConFormat = New Syncfusion.Windows.Forms.Grid.Grouping.GridConditionalFormatDescriptor
 
-            myConFormat.Appearance.AnyRecordFieldCell.Interior = New Syncfusion.Drawing.BrushInfo(System.Drawing.Color.FromArgb(CType(CType(102, Byte), Integer), CType(CType(110, Byte), Integer), CType(CType(152, Byte), Integer)))
+            myConFormat.Appearance.AnyRecordFieldCell.Interior = New Syncfusion.Drawing.BrushInfo(Color.FromArgb(102, 110, 152))
             myConFormat.Appearance.AnyRecordFieldCell.TextColor = Color.White
             ' Rows marked "D" are painted dark with white text, so pending deletions stand out.
             ' Only "D" is ever stored, so LIKE 'D*' matches exactly those rows.

@@ -15,11 +15,7 @@ Public Class HelpDb
 #Region " Funcoes de Base de Dados "
 
     Public Shared Function DbBuildConnectionString() As String
-        Dim sConstr As String = String.Empty
-
-        sConstr = String.Format(Connstr, DbServer, DbDataBase, DbUserId, DbPassword)
-
-        Return sConstr
+        Return String.Format(Connstr, DbServer, DbDataBase, DbUserId, DbPassword)
     End Function
 
     Public Shared Function NotNull(Of T)(ByVal Value As T, ByVal DefaultValue As T) As T

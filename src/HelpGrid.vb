@@ -134,7 +134,7 @@ Public Class HelpGrid
         'TITULO
         strFormat.Alignment = StringAlignment.Near
         strFormat.LineAlignment = StringAlignment.Near
-        e.Graphics.DrawString(Me.mPrinterTitulo, font, brush, New RectangleF(CType(((box.Location.X + 20)), Single), box.Location.Y + 20, e.DrawRectangle.Width, e.DrawRectangle.Height), strFormat)
+        e.Graphics.DrawString(Me.mPrinterTitulo, font, brush, New RectangleF(box.Location.X + 20, box.Location.Y + 20, e.DrawRectangle.Width, e.DrawRectangle.Height), strFormat)
 
         'Draw any extra line to form a border 
         Dim pen As New System.Drawing.Pen(System.Drawing.Color.DarkBlue, 0.8F)

@@ -22,10 +22,8 @@ Imports evbeVia.GALRONIX
     ''' SdkInAplicacao.Empresa
     ''' </param> 
     Public Function AppDefineParameters(pIn As SdkInAplicacao) As SdkResult
-        Dim ret As SdkResult
         ' The connector's result is returned unchanged, as in the other methods.
-        ret = mCWConn.AppDefineParameters(pIn)
-        Return ret
+        Return mCWConn.AppDefineParameters(pIn)
     End Function
 
     ''' <param name="pIn">Parametros
@@ -33,18 +31,14 @@ Imports evbeVia.GALRONIX
     ''' SdkInAppOperacao.Operacao : draneNix_SUCCESS, draneNix_OPEN, draneNix_CLOSE
     ''' </param> 
     Public Function AppOnOperacao(pIn As SdkInAppOperacao) As SdkResult
-        Dim ret As SdkResult
-        ret = mCWConn.AppOnOperacao(pIn)
-        Return ret
+        Return mCWConn.AppOnOperacao(pIn)
     End Function
 
     ''' <summary>
     ''' Função de testes. 
     ''' </summary> 
     Public Function Teste() As SdkResult
-        Dim ret As SdkResult
-        ret = mCWConn.Teste()
-        Return ret
+        Return mCWConn.Teste()
     End Function
 
 End Class
